@@ -1,6 +1,6 @@
 Option Explicit On 
 
-Module Module1
+Public Module Module1
 
     Public Const IEEEListener As Short = 0
     Public Const IEEE488SD As Short = 1
