@@ -14,6 +14,7 @@ static int own, talker = -1, listener[31];
 static int port, timeout, ineos, eos1, eos2, board, dma, sd488;
 
 static int present(int a) { return a >= 0 && a <= 30 && a != own; }
+static int holds(int a) { return present(a) && q[a].n > 0; }
 
 static void put(int a, const char *s, int n)
 {
@@ -29,7 +30,7 @@ static void take(int a, char *r, int max, int eos, int *slen, int *status)
     int n = 0, used = 0;
     *slen = 0;
     *status = TIMEOUT;
-    if (!present(a) || q[a].n == 0) return;
+    if (!holds(a)) return;
     while (used < q[a].n && n < max) {
         unsigned char c = q[a].b[used++];
         if (eos >= 768 ? c == (eos & 255) : eos && (c == 10 || c == 13)) break;
@@ -99,7 +100,7 @@ API(void, receive, "_ieee_receive@16", (char *s, int maxlen, int *slen, int *sta
 
 API(void, spoll, "_ieee_spoll@12", (int addr, int *poll, int *status))
 {
-    *poll = present(addr) && q[addr].n ? 16 : 0;
+    *poll = holds(addr) ? 16 : 0;
     *status = present(addr) ? 0 : TIMEOUT;
 }
 
@@ -108,14 +109,14 @@ API(void, ppoll, "_ieee_ppoll@4", (int *poll))
     int a;
     *poll = 0;
     for (a = 0; a < 8; a++)
-        if (present(a) && q[a].n) *poll |= 1 << a;
+        if (holds(a)) *poll |= 1 << a;
 }
 
 API(int, srq, "_ieee_srq@0", (void))
 {
     int a;
     for (a = 0; a <= 30; a++)
-        if (present(a) && q[a].n) return 1;
+        if (holds(a)) return 1;
     return 0;
 }
 
