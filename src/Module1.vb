@@ -40,7 +40,7 @@ Public Module Module1
     ' VB code calling interface transmit issues commands unaddressed mode
     Declare Sub IEtrans Lib "IEEE_32M.DLL" Alias "_ieee_transmit@12" (ByVal cmd As String, ByVal slen As Integer, ByRef status As Integer)
     ' single-address read
-    Declare Sub IEreceive Lib "IEEE_32M.DLL" Alias "_ieee_receive@16" (ByVal s As String, ByVal slen As Integer, ByRef llen As Integer, ByRef status As Integer)
+    Declare Sub IEreceive Lib "IEEE_32M.DLL" Alias "_ieee_receive@16" (ByVal s As String, ByVal maxlen As Integer, ByRef slen As Integer, ByRef status As Integer)
     Declare Sub IEspoll Lib "IEEE_32M.DLL" Alias "_ieee_spoll@12" (ByVal addr As Integer, ByRef spoll As Integer, ByRef status As Integer)
     Declare Sub IEppoll Lib "IEEE_32M.DLL" Alias "_ieee_ppoll@4" (ByRef ppoll As Integer)
     ' faster access to integer data
